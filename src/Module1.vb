@@ -380,6 +380,7 @@ Module Module1
                 PDebug(ResponseBody)
 
                 ildb = New clsdb
+                ildb.Connectionstring = Parameters.Connectionstring_EDOKA
 
 
                 PDebug("JSON-Datei: " & Parameters.TempDir & "\" & dokumentid & ".json")
@@ -595,6 +596,40 @@ Module Module1
         Next
         ExcelTimer.Enabled = False
     End Sub
+    Function Convert_Word(filename As String, outputfile As String) As Boolean
+        ' 20000 ms, i.e. 20 seconds.
+        WordTimer.Interval = 20000
+        WordTimer.Enabled = True
+
+        Try
+            ' Open documents are closed without saving so that ActiveDocument below is the one
+            ' just opened.
+            If w.Documents.Count > 0 Then
+                For i = 1 To w.Documents.Count
+                    w.Documents(i).Close(False)
+                Next
+            End If
+
+            w.Documents.Open(filename.ToString)
+            w.ActiveDocument.ExportAsFixedFormat(outputfile.ToString, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
+            w.ActiveDocument.Close(False)
+            Return True
+
+        Catch ex As Exception
+            Try
+                ' After a failure the Word instance is replaced, so the next document starts with
+                ' a new application.
+                w = Nothing
+            Catch
+            End Try
+
+            Try
+                w = New Microsoft.Office.Interop.Word.Application
+            Catch
+            End Try
+            Return False
+        End Try
+    End Function
     Function Convert_Excel(filename As String, outputfile As String) As Boolean
         ' 20000 ms, i.e. 20 seconds.
         ExcelTimer.Interval = 20000
