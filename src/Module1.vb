@@ -32,7 +32,7 @@ Module Module1
     Dim debug As Boolean = False
     ''' <summary>
     ''' Word and Excel are started when the module is initialised, so both run even when only the
-    ''' usage text is printed.
+    ''' usage text is printed; it closes them again.
     ''' </summary>
     Dim w As New Microsoft.Office.Interop.Word.Application
     Dim x As New Microsoft.Office.Interop.Excel.Application
@@ -101,6 +101,8 @@ Module Module1
                         Console.WriteLine("-U EDOKA-Update durchführen Standard=fasle")
                         Console.WriteLine("_F[Dateiname] Debug-Datei Standard=Keine")
                         Console.ReadLine()
+                        w.Quit(False)
+                        x.Quit()
                         Exit Sub
 
                 End Select
@@ -124,18 +126,18 @@ Module Module1
             'License
             SyncfusionLicenseProvider.RegisterLicense("YOUR-SYNCFUSION-LICENSE-KEY")
 
-            ' The one-character type is compared numerically; only 1 and 2 lead to processing.
-            If arg_verarbeitungstyp = 1 Then
+            ' The one-character type is compared as text; only 1 and 2 lead to processing.
+            If arg_verarbeitungstyp = "1" Then
                 bck_verarbeiten(arg_dokumentid)
             End If
             'Standard-Dokumente
-            If arg_verarbeitungstyp = 2 Then
+            If arg_verarbeitungstyp = "2" Then
                 std_verarbeiten(arg_dokumentid)
             End If
 
             ' Both Office instances are closed here, whichever type ran.
             w.Quit(False)
-            x.ActiveWorkbook.Close(False)
+            If x.ActiveWorkbook IsNot Nothing Then x.ActiveWorkbook.Close(False)
             x.Quit()
             w.Quit()
             x = Nothing
@@ -143,7 +145,14 @@ Module Module1
 
 
         Catch ex As Exception
-
+            ' An error ends the run: it is printed, the exit code is 1 and both Office instances are closed.
+            Console.WriteLine("Fehler: " & ex.Message)
+            Environment.ExitCode = 1
+            Try
+                w.Quit(False)
+                x.Quit()
+            Catch
+            End Try
         End Try
 
     End Sub
@@ -587,7 +596,7 @@ Module Module1
 
         WordTimer.Enabled = False
     End Sub
-    Public Sub ExcelTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles WordTimer.Elapsed
+    Public Sub ExcelTimer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs) Handles ExcelTimer.Elapsed
         Dim processes() As Process
         ' Every excel process on the machine is killed, not only the one started here.
         processes = System.Diagnostics.Process.GetProcessesByName("excel")
@@ -597,7 +606,7 @@ Module Module1
         ExcelTimer.Enabled = False
     End Sub
     Function Convert_Word(filename As String, outputfile As String) As Boolean
-        ' 20000 ms, i.e. 20 seconds.
+        ' 20000 ms, i.e. 20 seconds; the timer is stopped again when the conversion ends.
         WordTimer.Interval = 20000
         WordTimer.Enabled = True
 
@@ -617,8 +626,9 @@ Module Module1
 
         Catch ex As Exception
             Try
-                ' After a failure the Word instance is replaced, so the next document starts with
-                ' a new application.
+                ' After a failure the Word instance is quit and replaced, so the next document starts
+                ' with a new application.
+                w.Quit(False)
                 w = Nothing
             Catch
             End Try
@@ -628,10 +638,12 @@ Module Module1
             Catch
             End Try
             Return False
+        Finally
+            WordTimer.Enabled = False
         End Try
     End Function
     Function Convert_Excel(filename As String, outputfile As String) As Boolean
-        ' 20000 ms, i.e. 20 seconds.
+        ' 20000 ms, i.e. 20 seconds; the timer is stopped again when the conversion ends.
         ExcelTimer.Interval = 20000
         ExcelTimer.Enabled = True
 
@@ -651,8 +663,9 @@ Module Module1
 
         Catch ex As Exception
             Try
-                ' After a failure the Excel instance is replaced, so the next document starts with
-                ' a new application.
+                ' After a failure the Excel instance is quit and replaced, so the next document starts
+                ' with a new application.
+                x.Quit()
                 x = Nothing
             Catch
             End Try
@@ -662,6 +675,8 @@ Module Module1
             Catch
             End Try
             Return False
+        Finally
+            ExcelTimer.Enabled = False
         End Try
     End Function
     Public Function GetDocType(Filename As String) As String

@@ -10,6 +10,7 @@ Public Class Edoka
     Public ReadOnly TempDir As String = IO.Path.Combine(IO.Path.GetTempPath(), IO.Path.GetRandomFileName())
     Public ReadOnly EntryPoint As String
     Private IL As Process
+    Public ExitCode As Integer
 
     Public Sub New()
         IO.Directory.CreateDirectory(IO.Path.Combine(TempDir, "office"))
@@ -33,7 +34,7 @@ Public Class Edoka
         config.Save(IO.Path.Combine(Bin, "EDOKA_IL_Manuell.exe.config"))
     End Sub
 
-    ''' <summary>Runs the program with these switches and its standard input closed; returns what it printed.</summary>
+    ''' <summary>Runs the program with these switches and its standard input closed; returns what it printed and keeps its ExitCode.</summary>
     Public Function Run(ParamArray switches() As String) As String
         Dim start As New ProcessStartInfo("mono", """" & IO.Path.Combine(Bin, "EDOKA_IL_Manuell.exe") & """ " & String.Join(" ", switches)) With {
             .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardInput = True}
@@ -42,6 +43,7 @@ Public Class Edoka
             program.StandardInput.Close()
             Dim output = program.StandardOutput.ReadToEnd()
             program.WaitForExit()
+            ExitCode = program.ExitCode
             Return output
         End Using
     End Function

@@ -17,6 +17,18 @@ Public Class BckTests
     End Sub
 
     <Fact>
+    Public Sub Error_IsPrinted_AndEndsTheRunWithExitCode1()
+        Using edoka As New Edoka
+            Dim config = IO.Path.Combine(Edoka.Bin, "EDOKA_IL_Manuell.exe.config")
+            IO.File.WriteAllText(config, IO.File.ReadAllText(config).Replace("edoka_test", "edoka_fehlt"))
+            Dim output = edoka.Run("-T1")
+            Assert.StartsWith("Fehler: ", output)
+            Assert.Contains("edoka_fehlt", output)
+            Assert.Equal(1, edoka.ExitCode)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Trace_IsTimestampedOnTheConsole_AndQuotedInTheFile_OnlyWithD()
         Using edoka As New Edoka
             Dim file = IO.Path.Combine(edoka.TempDir, "trace.txt")
@@ -37,6 +49,7 @@ Public Class BckTests
             edoka.Sql("INSERT INTO dokument_attribut VALUES (@p0, 'Kunde', 'Muster'), (@p0, 'Filiale', 'Bern')", Bck1)
             edoka.Run("-T1", "-O" & Bck1, "-D")
             edoka.Run("-T1", "-O" & Bck1, "-D")
+            Assert.Equal(0, edoka.ExitCode)
 
             Dim pdf = IO.Path.Combine(edoka.TempDir, Bck1 & ".pdf")
             Assert.Contains("Dokument-ID: " & Bck1 & " Barcode-Kleber: 4711", Edoka.PdfText(pdf))
