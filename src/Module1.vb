@@ -79,7 +79,7 @@ Module Module1
                         debug = True
 
                     Case "-S"
-                        sendtoOnbase = True
+                        sendToOnBase = True
 
                     Case "-U"
                         dbupdate = True
@@ -383,7 +383,7 @@ Module Module1
                 bytes = System.Text.Encoding.UTF8.GetBytes(JsonString)
 
 
-                ResponseBody = SendRequest_A(uri, bytes, "application/json", "POST")
+                ResponseBody = SendRequest(uri, bytes, "application/json", "POST")
 
                 PDebug("IL-Response")
                 PDebug(ResponseBody)
@@ -427,7 +427,7 @@ Module Module1
 
     End Function
 
-    Private Function SendRequest_A(uri As System.Uri, jsonDataBytes As Byte(), contentType As String, method As String) As String
+    Private Function SendRequest(uri As System.Uri, jsonDataBytes As Byte(), contentType As String, method As String) As String
         Dim responseTxt As String = ""
         ' Create the request object
         Dim req As WebRequest = WebRequest.Create(uri)
