@@ -24,7 +24,7 @@ Module Module1
     ''' </summary>
     Dim Base64_File As String
     Dim JsonString As String
-    Dim mimetype As String
+    Dim extension As String
     Dim OutputFile As String
     Dim SendError As String = ""
 
@@ -207,8 +207,8 @@ Module Module1
 
                                 ' update_status returns 0 when no matching status pair is found,
                                 ' and update_dokument is then called with 0.
-                                Dim archivefieldnamenr As Integer = update_status(dr.Item("dokumentid"))
-                                db.update_dokument(archivefieldnamenr, dr.Item("dokumentid"))
+                                Dim dokument_statusnr As Integer = update_status(dr.Item("dokumentid"))
+                                db.update_dokument(dokument_statusnr, dr.Item("dokumentid"))
                             End If
                         End If
                     End If
@@ -241,8 +241,8 @@ Module Module1
                             If dbupdate = True Then
                                 PDebug("Update EDOKA-Datenbank")
 
-                                Dim archivefieldnamenr As Integer = update_status(dr.Item("dokumentid"))
-                                db.update_dokument(archivefieldnamenr, dr.Item("dokumentid"))
+                                Dim dokument_statusnr As Integer = update_status(dr.Item("dokumentid"))
+                                db.update_dokument(dokument_statusnr, dr.Item("dokumentid"))
                             End If
                         End If
 
@@ -513,9 +513,9 @@ Module Module1
             PDebug("Dok Read OK")
             ' The extension after the last dot of the stored name decides the conversion below and
             ' the name of the temp file.
-            mimetype = GetDocType(dt.Rows(0).Item("dokumentname"))
-            PDebug(mimetype)
-            dokumentfile = Parameters.TempDirOffice & "\" & dokumentid & "." & mimetype
+            extension = GetDocType(dt.Rows(0).Item("dokumentname"))
+            PDebug(extension)
+            dokumentfile = Parameters.TempDirOffice & "\" & dokumentid & "." & extension
             ' Prüfen ob Datei schon existiert. Wenn Ja löschen
             If File.Exists(dokumentfile) = True Then
                 ' An existing file from an earlier run is deleted, and the run waits 500 ms before
@@ -526,14 +526,14 @@ Module Module1
             db.Get_From_DB(dokumentid, dokumentfile)
             OutputFile = ""
             ' Word und Excel Dokumente konvertieren
-            Select Case UCase(mimetype)
+            Select Case UCase(extension)
                 Case "DOC", "DOCX", "DOCM", "DOT", "DOTX", "DOTM"
                     OutputFile = Parameters.TempDir & "\" & dokumentid & ".pdf"
                     ' In AsOffice steht welche Dokument-Typen nicht konvertiert werden müssen
                     If Parameters.AsOffice.IndexOf(dt.Rows(0).Item("dokumenttypnr")) > -1 Then
                         ' Document types listed in AsOffice keep their Office format and are
                         ' copied unchanged with their own extension.
-                        OutputFile = Parameters.TempDir & "\" & dokumentid & "." & mimetype
+                        OutputFile = Parameters.TempDir & "\" & dokumentid & "." & extension
                         FileCopy(dokumentfile, OutputFile)
                         PDebug("Datei kopieren: " & dokumentfile & " nach " & OutputFile)
                         Return OutputFile
@@ -550,7 +550,7 @@ Module Module1
                     OutputFile = Parameters.TempDir & "\" & dokumentid & ".pdf"
                     ' In AsOffice steht welche Dokument-Typen nicht konvertiert werden müssen
                     If Parameters.AsOffice.IndexOf(dt.Rows(0).Item("dokumenttypnr")) > -1 Then
-                        OutputFile = Parameters.TempDir & "\" & dokumentid & "." & mimetype
+                        OutputFile = Parameters.TempDir & "\" & dokumentid & "." & extension
                         FileCopy(dokumentfile, OutputFile)
                         PDebug("Datei kopieren: " & dokumentfile & " nach " & OutputFile)
                         Return OutputFile
@@ -566,12 +566,12 @@ Module Module1
                 ' PDF, JPG and TIF files, like every other type below, are copied without
                 ' conversion.
                 Case "PDF", "JPG", "TIF"
-                    OutputFile = Parameters.TempDir & "\" & dokumentid & "." & mimetype
+                    OutputFile = Parameters.TempDir & "\" & dokumentid & "." & extension
                     FileCopy(dokumentfile, OutputFile)
                     PDebug("Datei kopieren: " & dokumentfile & " nach " & OutputFile)
                     Return OutputFile
                 Case Else
-                    OutputFile = Parameters.TempDir & "\" & dokumentid & "." & mimetype
+                    OutputFile = Parameters.TempDir & "\" & dokumentid & "." & extension
                     FileCopy(dokumentfile, OutputFile)
                     PDebug("Datei kopieren: " & dokumentfile & " nach " & OutputFile)
                     Return OutputFile
