@@ -260,12 +260,12 @@ Module Module1
     Function Create_BCK_Dummy(Dokumentid As String, barcodenr As String) As Boolean
         Try
             Dim pdfDocument As PdfDocument = New PdfDocument()
-            Dim page1 As PdfPage = pdfDocument.Pages.Add()
-            Dim graphics1 As PdfGraphics = page1.Graphics
+            Dim page As PdfPage = pdfDocument.Pages.Add()
+            Dim graphics As PdfGraphics = page.Graphics
             Dim font As PdfFont = New PdfStandardFont(PdfFontFamily.Helvetica, 20)
-            graphics1.DrawString("EDOKA-Barcode-Dokument - noch nicht eingescannt", font, PdfBrushes.Black, New PointF(0, 0))
-            graphics1.DrawString("Dokument-ID: " & Dokumentid, font, PdfBrushes.Black, New PointF(0, 50))
-            graphics1.DrawString("Barcode-Kleber: " & barcodenr, font, PdfBrushes.Black, New PointF(0, 75))
+            graphics.DrawString("EDOKA-Barcode-Dokument - noch nicht eingescannt", font, PdfBrushes.Black, New PointF(0, 0))
+            graphics.DrawString("Dokument-ID: " & Dokumentid, font, PdfBrushes.Black, New PointF(0, 50))
+            graphics.DrawString("Barcode-Kleber: " & barcodenr, font, PdfBrushes.Black, New PointF(0, 75))
             pdfDocument.Save(Parameters.TempDir & "\" & Dokumentid & ".pdf")
             pdfDocument.Close(True)
             PDebug("Dummy-PDF erfolgreich erstellt: " & Parameters.TempDir & "\" & Dokumentid & ".pdf")
