@@ -111,7 +111,7 @@ Module Module1
             PDebug("Verarbeitungstyp: " & arg_verarbeitungstyp)
             PDebug("Dokumentid: " & arg_dokumentid)
             PDebug("Debug: " & debug.ToString)
-            PDebug("Debug-Filename :" & arg_debugfilename.ToString)
+            PDebug("Debug-Filename :" & arg_debugfilename)
             PDebug("Send to OnBase: " & sendToOnBase.ToString)
             PDebug("EDOKA-Update: " & dbupdate.ToString)
 
@@ -342,7 +342,6 @@ Module Module1
         Next
         OBDokument.attributes = attributelist
 
-        JsonString = ""
         JsonString = JsonConvert.SerializeObject(OBDokument, Formatting.Indented)
 
     End Sub
@@ -619,8 +618,8 @@ Module Module1
                 Next
             End If
 
-            w.Documents.Open(filename.ToString)
-            w.ActiveDocument.ExportAsFixedFormat(outputfile.ToString, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
+            w.Documents.Open(filename)
+            w.ActiveDocument.ExportAsFixedFormat(outputfile, Microsoft.Office.Interop.Word.WdExportFormat.wdExportFormatPDF)
             w.ActiveDocument.Close(False)
             Return True
 
@@ -656,8 +655,8 @@ Module Module1
                 Next
             End If
 
-            x.Workbooks.Open(filename.ToString)
-            x.ActiveWorkbook.ExportAsFixedFormat(Microsoft.Office.Interop.Excel.XlFixedFormatType.xlTypePDF, outputfile.ToString, Microsoft.Office.Interop.Excel.XlFixedFormatQuality.xlQualityStandard)
+            x.Workbooks.Open(filename)
+            x.ActiveWorkbook.ExportAsFixedFormat(Microsoft.Office.Interop.Excel.XlFixedFormatType.xlTypePDF, outputfile, Microsoft.Office.Interop.Excel.XlFixedFormatQuality.xlQualityStandard)
             x.ActiveWorkbook.Close(False)
             Return True
 
@@ -684,7 +683,6 @@ Module Module1
         Dim temp() As String = Split(Filename, ".")
         ' Everything after the last dot is returned, e.g. "brief.v2.docx" gives "docx". A name
         ' without a dot is returned whole.
-        GetDocType = (temp(UBound(temp)))
-        Return GetDocType
+        Return temp(UBound(temp))
     End Function
 End Module
